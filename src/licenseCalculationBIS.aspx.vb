@@ -68,6 +68,7 @@ Partial Class editor_licensing_licenseCalculationBIS
 
       ' This runs during Init on every request, including postbacks.
       DoCalculation()
+      LodJS()
       Exit Sub
 
     End With
@@ -189,8 +190,8 @@ Partial Class editor_licensing_licenseCalculationBIS
     Dim dateFirstDay As Date = Today
 
     js.Append(nl + "function doCalculation(){")
-    js.AppendFormat(nl + "  var cid = $('#{0}').val(), cdesc = $('#{0}').html();", dd_customers.ClientID)
-    js.AppendFormat(nl + "  var sid = $('#{0}').val(), sdesc = $('#{0}').html();", dd_schemes.ClientID)
+    js.AppendFormat(nl + "  var cid = $('#{0}').val(), cdesc = $('#{0} option:selected').text();", dd_customers.ClientID)
+    js.AppendFormat(nl + "  var sid = $('#{0}').val(), sdesc = $('#{0} option:selected').text();", dd_schemes.ClientID)
     js.Append(nl + "    var firstDate=null;")
     js.Append(nl + "    for (var i=0; i<arrFirstEntries.length; i++) if (cid==arrFirstEntries[i].cid && sid==arrFirstEntries[i].sid) firstDate=new Date(arrFirstEntries[i].date);")
     js.Append(nl + "    if (firstDate==null) return;")
