@@ -58,10 +58,10 @@ Public Class licenseCalculation
       Next
       lines.Add("Total quantity: " & total)
 
-      Dim doc As New PdfDocument, gfx As XGraphics = Nothing, top As Integer = 800
+      Dim doc As New PdfDocument, gfx As XGraphics = Nothing, top As Integer = 800, font As New XFont("DejaVu Sans", 10)
       For Each line In lines
         If top > 780 Then gfx = XGraphics.FromPdfPage(doc.AddPage()) : top = 50
-        gfx.DrawString(line, New XFont("DejaVu Sans", 10), XBrushes.Black, 40, top)
+        gfx.DrawString(line, font, XBrushes.Black, 40, top)
         top += 16
       Next
       ' PdfDocument.Save needs a seekable stream.
