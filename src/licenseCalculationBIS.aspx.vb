@@ -153,7 +153,7 @@ Partial Class editor_licensing_licenseCalculationBIS
     js.Append(nl + "var arrSchemes = new Array();")
     For Each cust In externSchemeDefinitions.Customers
       For Each sch In cust.ExternSchemes
-        js.AppendFormat(nl + "arrSchemes.push({{ cid:'{0}', sid:'{1}', sdesc:'{2}' }});", cust.CustomerGUID, sch.SchemeGUID, sch.Description)
+        js.AppendFormat(nl + "arrSchemes.push({{ cid:'{0}', sid:'{1}', sdesc:'{2}' }});", cust.CustomerGUID, sch.SchemeGUID, System.Web.HttpUtility.JavaScriptStringEncode(sch.Description))
       Next
     Next
 
@@ -193,7 +193,7 @@ Partial Class editor_licensing_licenseCalculationBIS
     js.AppendFormat(nl + "  var cid = $('#{0}').val(), cdesc = $('#{0} option:selected').text();", dd_customers.ClientID)
     js.AppendFormat(nl + "  var sid = $('#{0}').val(), sdesc = $('#{0} option:selected').text();", dd_schemes.ClientID)
     js.Append(nl + "    var firstDate=null;")
-    js.Append(nl + "    for (var i=0; i<arrFirstEntries.length; i++) if (cid==arrFirstEntries[i].cid && sid==arrFirstEntries[i].sid) firstDate=new Date(arrFirstEntries[i].date);")
+    js.Append(nl + "    for (var i=0; i<arrFirstEntries.length; i++) if (cid==arrFirstEntries[i].cid && sid==arrFirstEntries[i].sid) firstDate=new Date(arrFirstEntries[i].date+'T00:00:00');")
     js.Append(nl + "    if (firstDate==null) return;")
     js.AppendFormat(nl + "  var $results = $('#{0}');", div_results.ClientID)
     js.Append(nl + "        var calcDate = firstDate;")
@@ -250,7 +250,7 @@ Partial Class editor_licensing_licenseCalculationBIS
     js.Append(nl + "        type: 'GET',")
     js.Append(nl + "        async: false,")
     js.AppendFormat(nl + "  url: '{0}',", Me.ResolveUrl("~/handlers/licensing/licenseCalculation.ashx"))
-    js.Append(nl + "        data: 'y={0}&m={1}&cid={2}&cdesc={3}&sid={4}&sdesc={5}'.format(y, m, cid, cdesc, sid, sdesc)")
+    js.Append(nl + "        data: { y:y, m:m, cid:cid, cdesc:cdesc, sid:sid, sdesc:sdesc }")
     js.Append(nl + "    }).responseText;")
     js.Append(nl + "}")
 
@@ -272,7 +272,7 @@ Partial Class editor_licensing_licenseCalculationBIS
 
     onSuccess = ""
     onError = ""
-    jsOnSuccess.Append("if (data) {")
+    jsOnSuccess.Append("arrHardCopies = new Array(); if (data) {")
     ' The handler is expected to return items with Year, Month and GUID.
     jsOnSuccess.Append("  for (var i=0; i<data.length; i++) arrHardCopies.push({ y:data[i].Year, m:data[i].Month, guid:data[i].GUID })")
     jsOnSuccess.Append("}")

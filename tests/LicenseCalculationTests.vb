@@ -16,7 +16,7 @@ Public Class LicenseCalculationTests
 
   ''' <summary>
   ''' the test customer with three requests of the scheme, two in March and one in May 2025, and its extern
-  ''' scheme definitions where the page reads them; signs in an agent with the right 131
+  ''' scheme definitions, with a second scheme Test's Scheme, where the page reads them; signs in an agent with the right 131
   ''' </summary>
   Private Shared Sub SignInBehindLicense()
     Site.Sql("DELETE FROM ninja_keys_request_license_history WHERE CustomerGUID=@p0", Customer)
@@ -28,7 +28,8 @@ Public Class LicenseCalculationTests
     Dim xml As String = Path.Combine("C:\NinjaAutoprovAppData\", "extern_scheme_definitions.xml")
     Directory.CreateDirectory(Path.GetDirectoryName(xml))
     File.WriteAllText(xml, "<extern_schemes><Customers><Customer><CustomerGUID>" & Customer & "</CustomerGUID><ExternSchemes>" +
-      "<ExternScheme><SchemeGUID>" & Scheme & "</SchemeGUID><Description>Test Scheme</Description></ExternScheme></ExternSchemes></Customer></Customers></extern_schemes>")
+      "<ExternScheme><SchemeGUID>" & Scheme & "</SchemeGUID><Description>Test Scheme</Description></ExternScheme>" +
+      "<ExternScheme><SchemeGUID>5ec0d5c4e3e5ec0d5c4e3e5ec0d5c4e3</SchemeGUID><Description>Test's Scheme</Description></ExternScheme></ExternSchemes></Customer></Customers></extern_schemes>")
     Site.Run("signin.axd", "guid=agent1&rights=131", True)
   End Sub
 
@@ -61,6 +62,10 @@ Public Class LicenseCalculationTests
     Assert.Contains("<option value=""" & Customer & """>Test Customer</option>", html)
     Assert.Contains("arrSchemes.push({ cid:'" & Customer & "', sid:'" & Scheme & "', sdesc:'Test Scheme' });", html)
     Assert.Contains("arrFirstEntries.push({ cid:'" & Customer & "', sid:'" & Scheme & "', date:'2025-03-01' });", html)
+    ' a description with an apostrophe, local time for the first month and no hard copies of an earlier scheme
+    Assert.Contains("sdesc:'Test\u0027s Scheme' });", html)
+    Assert.Contains("firstDate=new Date(arrFirstEntries[i].date+'T00:00:00');", html)
+    Assert.Contains("arrHardCopies = new Array(); if (data) {", html)
   End Sub
 
   <Fact>
