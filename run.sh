@@ -9,7 +9,7 @@ mysql < db/schema.sql
 dotnet build src/App.vbproj
 [ "$1" = test ] && exec dotnet test tests
 mysql licensing < db/sample.sql
-# LodJS reads Path.Combine("C:\NinjaAutoprovAppData\", …), a relative path under Mono.
+# LoadJS reads Path.Combine("C:\NinjaAutoprovAppData\", …), a relative path under Mono.
 mkdir -p '.run/C:\NinjaAutoprovAppData\'
 cp db/extern_scheme_definitions.xml '.run/C:\NinjaAutoprovAppData\/'
 cat > .run/nginx.conf <<CONF

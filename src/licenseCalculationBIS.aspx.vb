@@ -68,7 +68,7 @@ Partial Class editor_licensing_licenseCalculationBIS
 
       ' This runs during Init on every request, including postbacks.
       DoCalculation()
-      LodJS()
+      LoadJS()
       Exit Sub
 
     End With
@@ -132,13 +132,13 @@ Partial Class editor_licensing_licenseCalculationBIS
 
 
   End Sub
-  Private Sub LodJS()
+  Private Sub LoadJS()
     Dim js As New System.Text.StringBuilder, nl As String = Environment.NewLine
 
 #Region "customers and schemes"
     Dim ex As Exception = Nothing
-    Dim strExtenSchemeDefinitionsPath As String = System.IO.Path.Combine("C:\NinjaAutoprovAppData\", "extern_scheme_definitions.xml")
-    Dim externSchemeDefinitions As AutoprovLibs.v2.Structures.ExternSchemesDefinition = HelpersObnorelPublic.Data.XMLtoGeneric(Of AutoprovLibs.v2.Structures.ExternSchemesDefinition)(HelpersObnorelPublic.InOut.ReadTextData(strExtenSchemeDefinitionsPath, ex), "extern_schemes", Nothing)
+    Dim strExternSchemeDefinitionsPath As String = System.IO.Path.Combine("C:\NinjaAutoprovAppData\", "extern_scheme_definitions.xml")
+    Dim externSchemeDefinitions As AutoprovLibs.v2.Structures.ExternSchemesDefinition = HelpersObnorelPublic.Data.XMLtoGeneric(Of AutoprovLibs.v2.Structures.ExternSchemesDefinition)(HelpersObnorelPublic.InOut.ReadTextData(strExternSchemeDefinitionsPath, ex), "extern_schemes", Nothing)
 
     With dd_customers
       .DataSource = AutoprovLibs.v2.Queries.Licensing.GetRequestCustomers()
