@@ -120,14 +120,14 @@ Partial Class editor_licensing_licenseCalculationBIS
       dtHistory.GroupBy(Function(h) h.RequestMonth).Select(Function(g) g.FirstOrDefault()).Select(Function(h) h.RequestMonth).ToArray()
     )
 
-    Dim startYear As Integer, startMonth As Integer, endYear As Integer, endMonth As Integer
+    Dim startMonth As Integer, endMonth As Integer
     ' For the first year, months start at the first request's month, otherwise January. For the
     ' last year they end at dateEnd's month, otherwise December. Example: first request 2022-10
     ' and dateEnd 2024-02 give 2022: 10–12, 2023: 1–12, 2024: 1–2. If the first request is in the
     ' current January, dateEnd falls in the previous year and the loop does not run.
     For y = firstDate.Year To dateEnd.Year
-      startYear = IIf(y = firstDate.Year, firstDate.Month, 1)
-      endYear = IIf(y = dateEnd.Year, dateEnd.Month, 12)
+      startMonth = IIf(y = firstDate.Year, firstDate.Month, 1)
+      endMonth = IIf(y = dateEnd.Year, dateEnd.Month, 12)
     Next
 
 
