@@ -69,7 +69,6 @@ Partial Class editor_licensing_licenseCalculationBIS
       ' This runs during Init on every request, including postbacks.
       DoCalculation()
       LoadJS()
-      Exit Sub
 
     End With
 
@@ -93,9 +92,7 @@ Partial Class editor_licensing_licenseCalculationBIS
     Dim whereClause As String = String.Format("SchemeGUID='{0}'", Replace(Replace(SchemeGUID, "\", "\\"), "'", "''"))
     ' Ascending order is required: DoCalculation takes element 0 as the earliest request.
     Dim dt As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(tbl, fields, "CreatedDate", SQL2.OrderBY.ASC, whereClause, 0)
-    Dim hist As List(Of Structures.History) = HelpersObnorelPublic.Data.DataTableToList(Of Structures.History)(dt)
-
-    Return hist
+    Return HelpersObnorelPublic.Data.DataTableToList(Of Structures.History)(dt)
   End Function
   Private Sub DoCalculation()
 
@@ -199,7 +196,7 @@ Partial Class editor_licensing_licenseCalculationBIS
     js.Append(nl + "        var calcDate = firstDate;")
     ' JavaScript months are zero-based, hence Month - 1. The loop stops before the first day of
     ' the current month, which matches the server-side end date.
-    js.AppendFormat(nl + "  var dateEnd = new Date({0}, {1}, 1);", dateFirstDay.Year, dateFirstDay.Month - 1, 1)
+    js.AppendFormat(nl + "  var dateEnd = new Date({0}, {1}, 1);", dateFirstDay.Year, dateFirstDay.Month - 1)
     js.AppendFormat(nl + "  var uri_download = '{0}';", Me.ResolveUrl("~/handlers/licensing/licenseCalcDownloadPDF.ashx"))
     ' The {0}, {1} and {2} here are literal placeholders because Append does no formatting; the
     ' format call on the link href fills them with guid, year and month.
